@@ -112,17 +112,4 @@ Public Class clsWriteBytes
     End Function
 #End Region
 
-#Region "ADD UP - CONCAT"
-    Private Function AddUp(ByVal aBytes1 As Byte(), ByVal aBytes2 As Byte()) As Byte()
-        Try
-            Dim aResult As Byte() = New Byte((aBytes1.Length + aBytes2.Length) - 1) {}
-            Array.Copy(aBytes1, 0, aResult, 0, aBytes1.Length)
-            Array.Copy(aBytes2, 0, aResult, aBytes1.Length, aBytes2.Length)
-            Return aResult
-        Catch ex As Exception
-            Return Nothing
-        End Try
-    End Function
-#End Region
-
 End Class

@@ -638,6 +638,19 @@ Label:
         End Property
     End Structure
 
+#Region "ADD UP - CONCAT"
+    Public Function AddUp(ByVal aBytes1 As Byte(), ByVal aBytes2 As Byte()) As Byte()
+        Try
+            Dim aResult As Byte() = New Byte((aBytes1.Length + aBytes2.Length) - 1) {}
+            Array.Copy(aBytes1, 0, aResult, 0, aBytes1.Length)
+            Array.Copy(aBytes2, 0, aResult, aBytes1.Length, aBytes2.Length)
+            Return aResult
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+#End Region
+
     Function Byte2String(ByVal aBytes() As Byte) As String
         If aBytes Is Nothing Then Return String.Empty
         ' Zero bytes are dropped and the result trimmed, so padding and any leading or trailing
