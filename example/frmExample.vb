@@ -62,7 +62,7 @@ Public Class frmExample
             objLogin.ClientCode = xtbClientCode.Text
             Dim objSocPkt As New clsSocketPacket
             objSocPkt.thisSocket = objClient.Client
-            objSocPkt.dataBuffer = MakeUnit(mdlCustom.MessageCodes.Login, Struct2Bytes(objLogin))
+            objSocPkt.dataBuffer = MakeMessage(mdlCustom.MessageCodes.Login, Struct2Bytes(objLogin))
             objSendQueue.Add(objSocPkt)
         Catch ex As Exception
             ErrorLog(ex)

@@ -4,11 +4,14 @@
 ''' </summary>
 Public Module mdlExample
 
-    Public Function MakeUnit(ByVal MsgCd As UShort, ByVal data() As Byte) As Byte()
+    Public Function MakeMessage(ByVal MsgCd As UShort, ByVal data() As Byte) As Byte()
         Dim hdrMsg As New MSG_HEADER
         hdrMsg.MsgLen = Marshal.SizeOf(hdrMsg) + data.Length
         hdrMsg.MsgCd = MsgCd
-        Dim aBody As Byte() = AddUp(Struct2Bytes(hdrMsg), data)
+        Return MakeUnit(AddUp(Struct2Bytes(hdrMsg), data))
+    End Function
+
+    Public Function MakeUnit(ByVal aBody() As Byte) As Byte()
         Dim msComp As New MemoryStream()
         Using zipStream As New Compression.DeflateStream(msComp, Compression.CompressionMode.Compress)
             zipStream.Write(aBody, 0, aBody.Length)
