@@ -1283,6 +1283,8 @@ Public Class ValidatedTextBox
                     Text = mValidKeysData(mValidKeys.IndexOf(sChar))
                     Me.SelectionStart = 0
                     Me.SelectionLength = Text.Length
+                    ' The key itself is swallowed, so the allocated text stays, selected.
+                    Return False
                 End If
             End If
             Return True
