@@ -33,13 +33,4 @@ Public Module mdlExample
         Return aBytes
     End Function
 
-    Public Function Bytes2Struct(ByVal aBytes() As Byte, ByVal tStruct As Type) As Object
-        Dim hBytes As GCHandle = GCHandle.Alloc(aBytes, GCHandleType.Pinned)
-        Try
-            Return Marshal.PtrToStructure(hBytes.AddrOfPinnedObject(), tStruct)
-        Finally
-            hBytes.Free()
-        End Try
-    End Function
-
 End Module

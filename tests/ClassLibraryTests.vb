@@ -1,18 +1,5 @@
 Public Class ClassLibraryTests
 
-    ''' <summary>
-    ''' Waits for a file that the parts write on their own 3-second timers.
-    ''' </summary>
-    Friend Shared Function WaitForText(ByVal sFile As String, ByVal sPart As String) As String
-        Dim sText As String = ""
-        For i As Integer = 1 To 100
-            If File.Exists(sFile) Then sText = File.ReadAllText(sFile)
-            If sText.Contains(sPart) Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
-        Return sText
-    End Function
-
     Private Shared Function NewFolder() As String
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)
@@ -34,7 +21,8 @@ Public Class ClassLibraryTests
             ErrorLogNew(ex, "aux" & sMark)
         End Try
         Dim sFile As String = Path.Combine(Application.StartupPath, "Logs", "ErrLog" & Format(Now, "yyyyMMdd") & ".txt")
-        Dim sText As String = WaitForText(sFile, "[aux" & sMark & "]")
+        Assert.True(WaitFor(Function() File.Exists(sFile) AndAlso File.ReadAllText(sFile).Contains("[aux" & sMark & "]")))
+        Dim sText As String = File.ReadAllText(sFile)
         Dim sCaller As String = "Application: Tests, Module Name: ClassLibraryTests, Function Name: ErrorLogWritesTheCallersLineToTodaysFile"
         Assert.Matches(sCaller & ", Error: ex" & sMark & "(, Line No: \d+\s*)?, Date: ", sText)
         Assert.Contains(sCaller & ", Error: msg" & sMark & ", Date: ", sText)

@@ -5,13 +5,11 @@ Public Class ClientServerTests
         Public Messages As New List(Of String)
         Public HeartBeats As Integer
         Public Errors As Integer
-        Public Arrived As New Threading.ManualResetEvent(False)
 
         Private Sub Proc_ProcessDataPacket(ByVal Bytes2Process() As Byte, ByVal MsgCd As UShort) Handles Proc.ProcessDataPacket
             SyncLock Messages
                 Messages.Add(MsgCd & ":" & System.Text.Encoding.ASCII.GetString(Bytes2Process))
             End SyncLock
-            Arrived.Set()
         End Sub
         Private Sub Proc_RecdHtBtPkt(ByVal dataBuffer() As Byte) Handles Proc.RecdHtBtPkt
             HeartBeats += 1
@@ -29,7 +27,7 @@ Public Class ClientServerTests
     Public Sub ProcessRecdDataRaisesEachMessageOnThePool()
         Dim objRecv As New Receiver
         Assert.Empty(objRecv.Proc.ProcessRecdData(Msg(11, "hello"), eOSBit.Client))
-        Assert.True(objRecv.Arrived.WaitOne(5000))
+        Assert.True(WaitFor(Function() objRecv.Messages.Count > 0))
         Assert.Equal({"11:hello"}, objRecv.Messages)
     End Sub
 
@@ -106,16 +104,10 @@ Public Class ClientServerTests
         objSend.Queue.Add(Pkt(10, 2))
         Assert.Single(objSend.Sent)
         ' A tick while the first send is not acknowledged reports the waiting packet.
-        For i As Integer = 1 To 50
-            If objSend.Logs.Count > 0 Then Exit For
-            Threading.Thread.Sleep(20)
-        Next
+        Assert.True(WaitFor(Function() objSend.Logs.Count > 0))
         Assert.StartsWith("Timer fired, but packets not sent. PktCount is 1.", objSend.Logs(0))
         objSend.Queue.SendBackLog()
-        For i As Integer = 1 To 50
-            If objSend.Sent.Count > 1 Then Exit For
-            Threading.Thread.Sleep(20)
-        Next
+        Assert.True(WaitFor(Function() objSend.Sent.Count > 1))
         Assert.Equal(Pkt(10, 2).dataBuffer, objSend.Sent(1))
 
         objSend.Queue.SendBackLog()

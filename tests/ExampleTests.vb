@@ -12,11 +12,7 @@ Public Class ExampleTests
                 xtbClientCode.Text = sCode
                 btnSend.PerformClick()
             Next
-            For i As Integer = 1 To 100
-                If lstRecd.Items.Count >= 2 Then Exit For
-                Application.DoEvents()
-                Threading.Thread.Sleep(20)
-            Next
+            Assert.True(WaitFor(Function() lstRecd.Items.Count >= 2))
             Threading.Thread.Sleep(300)
             Application.DoEvents()
             Assert.Equal({"Login ONE", "Login TWO"}, lstRecd.Items.Cast(Of String)())

@@ -77,7 +77,7 @@ Public Module mdlCommon
         Return Bytes2Struct(bytes, GetType(MSG_HEADER))
     End Function
 
-    Private Function Bytes2Struct(ByVal bytes() As Byte, ByVal tStruct As Type) As Object
+    Public Function Bytes2Struct(ByVal bytes() As Byte, ByVal tStruct As Type) As Object
         Dim hBytes As GCHandle = GCHandle.Alloc(bytes, GCHandleType.Pinned)
         Try
             Return Marshal.PtrToStructure(hBytes.AddrOfPinnedObject(), tStruct)
