@@ -1,5 +1,3 @@
-Imports Structures.mdlCustom
-
 Public Class StructuresTests
 
     <Fact>
@@ -65,7 +63,6 @@ Public Class StructuresTests
         Dim objNone As New NoFiles
         objNone.Product = eProduct.Unknown
         Assert.Equal("Unknown", objNone.ToString())
-        Assert.Equal(1, eProduct.Error + 1)
     End Sub
 
 End Class

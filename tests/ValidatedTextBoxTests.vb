@@ -1,6 +1,3 @@
-Imports System.ComponentModel
-Imports eType = ValidatedInput.ValidatedTextBox.eDataType
-
 ''' <summary>
 ''' Drives the control on a shown form as a user would: characters through WndProc's WM_CHAR,
 ''' keys through OnKeyDown, and focus and validation through the control's own On... methods.
