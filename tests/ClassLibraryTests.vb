@@ -102,6 +102,16 @@ Public Class ClassLibraryTests
         Assert.Equal("Clients", dtBack.TableName)
         Assert.Equal(500, dtBack.Rows.Count)
         Assert.Equal(250, dtBack.Rows(249)("Seq"))
+
+        ' After Clear, the same sequence numbers carry the next transfer.
+        objRecv.Clear()
+        aBytes = objRecv.ds2bytes(ds)
+        Dim objOnly As New ByteData
+        objOnly.TotalSize = aBytes.Length
+        objOnly.NoOfBytes = aBytes.Length
+        objOnly.Content = aBytes
+        objRecv.Add(objOnly)
+        Assert.Equal("Set", objRecv.GetDS().DataSetName)
     End Sub
 
     <Fact>

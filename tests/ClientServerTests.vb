@@ -5,6 +5,7 @@ Public Class ClientServerTests
         Public Messages As New List(Of String)
         Public HeartBeats As Integer
         Public Errors As Integer
+        Public IdleTimerCalls As Integer
 
         Private Sub Proc_ProcessDataPacket(ByVal Bytes2Process() As Byte, ByVal MsgCd As UShort) Handles Proc.ProcessDataPacket
             SyncLock Messages
@@ -13,6 +14,9 @@ Public Class ClientServerTests
         End Sub
         Private Sub Proc_RecdHtBtPkt(ByVal dataBuffer() As Byte) Handles Proc.RecdHtBtPkt
             HeartBeats += 1
+        End Sub
+        Private Sub Proc_EnableIdleTimer() Handles Proc.EnableIdleTimer
+            IdleTimerCalls += 1
         End Sub
         Private Sub Proc_ProcessError() Handles Proc.ProcessError
             Errors += 1
@@ -40,6 +44,7 @@ Public Class ClientServerTests
         Assert.Equal({"1:first"}, objRecv.Messages)
         Assert.Empty(objRecv.Proc.ProcessRecdData(AddUp(aTail, aSecond.Skip(aTail.Length).ToArray()), eOSBit.Server, True))
         Assert.Equal({"1:first", "2:second"}, objRecv.Messages)
+        Assert.Equal(2, objRecv.IdleTimerCalls)
         ' Too short for a header: kept as it is.
         Assert.Equal(New Byte() {1, 2}, objRecv.Proc.ProcessRecdData(New Byte() {1, 2}, eOSBit.Server, True))
     End Sub
