@@ -54,6 +54,27 @@ Public Class ClassLibraryTests
         Next
         Assert.Equal(250 * 3, New FileInfo(Path.Combine(sFolder, "app.log")).Length)
         Assert.Equal(250, New FileInfo(Path.Combine(sFolder, "raw.bin")).Length)
+
+        ' Adding while another thread, as the timer's does, writes the buffer out loses nothing.
+        Dim bAdding As Boolean = True
+        Dim thrWrite As New Threading.Thread(Sub()
+                                                 Do While bAdding
+                                                     objLog.TriggerWrite2File(Nothing, Nothing)
+                                                     objBytes.TriggerWrite2File(Nothing, Nothing)
+                                                     Threading.Thread.Sleep(1)
+                                                 Loop
+                                             End Sub)
+        thrWrite.Start()
+        For i As Integer = 1 To 20000
+            objLog.Add("m")
+            objBytes.Add(New Byte() {7})
+        Next
+        bAdding = False
+        thrWrite.Join()
+        objLog.TriggerWrite2File(Nothing, Nothing)
+        objBytes.TriggerWrite2File(Nothing, Nothing)
+        Assert.Equal(20250 * 3, New FileInfo(Path.Combine(sFolder, "app.log")).Length)
+        Assert.Equal(20250, New FileInfo(Path.Combine(sFolder, "raw.bin")).Length)
     End Sub
 
     <Fact>
@@ -112,7 +133,25 @@ Public Class ClassLibraryTests
         objOnly.Content = aBytes
         objRecv.Add(objOnly)
         Assert.Equal("Set", objRecv.GetDS().DataSetName)
+
+        ' Received bytes that hold any other type build no object of it.
+        Dim msOther As New MemoryStream()
+        Using zipStream As New Compression.DeflateStream(msOther, Compression.CompressionMode.Compress)
+            Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(zipStream, New NotATable)
+        End Using
+        Assert.Equal(0, objRecv.bytes2dt(msOther.ToArray()).Rows.Count)
+        Assert.Equal(0, objRecv.bytes2ds(msOther.ToArray()).Tables.Count)
+        Assert.Equal(0, NotATable.Built)
     End Sub
+
+    <Serializable>
+    Private Class NotATable
+        Public Shared Built As Integer
+        <Runtime.Serialization.OnDeserialized>
+        Private Sub Deserialized(ByVal context As Runtime.Serialization.StreamingContext)
+            Built += 1
+        End Sub
+    End Class
 
     <Fact>
     Public Sub StopWatchTimesASleep()

@@ -98,7 +98,7 @@ Public Class clsSendRecvDT
                 objMemoryStream = New MemoryStream(xBytes)
                 objMemoryStream.Seek(0, SeekOrigin.Begin)
                 dt.RemotingFormat = SerializationFormat.Binary
-                Dim fmr As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                Dim fmr As Runtime.Serialization.Formatters.Binary.BinaryFormatter = NewSafeFormatter(True)
                 If objMemoryStream.Length > 0 Then dt = fmr.Deserialize(objMemoryStream)
             End If
         Catch ex As Exception
@@ -180,7 +180,7 @@ Public Class clsSendRecvDT
                 objMemoryStream = New MemoryStream(xBytes)
                 objMemoryStream.Seek(0, SeekOrigin.Begin)
                 ds.RemotingFormat = SerializationFormat.Binary
-                Dim fmr As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                Dim fmr As Runtime.Serialization.Formatters.Binary.BinaryFormatter = NewSafeFormatter(True)
                 If objMemoryStream.Length > 0 Then ds = fmr.Deserialize(objMemoryStream)
             End If
         Catch ex As Exception
@@ -188,5 +188,61 @@ Public Class clsSendRecvDT
         End Try
         bytes2ds = ds
     End Function
+#End Region
+
+#Region "Reading received bytes"
+    ''' <summary>
+    ''' The formatter for received bytes: TableBinder lets it make only the types that a table
+    ''' holds, and TableSurrogate checks a DataTable's or DataSet's own data before the class reads
+    ''' it. bSingleTable is False for the tables inside a DataSet, as the DataSet reads them.
+    ''' </summary>
+    Private Shared Function NewSafeFormatter(ByVal bSingleTable As Boolean) As Runtime.Serialization.Formatters.Binary.BinaryFormatter
+        Dim oContext As New Runtime.Serialization.StreamingContext(Runtime.Serialization.StreamingContextStates.All, bSingleTable)
+        Dim oSelector As New Runtime.Serialization.SurrogateSelector()
+        oSelector.AddSurrogate(GetType(DataTable), oContext, New TableSurrogate())
+        oSelector.AddSurrogate(GetType(DataSet), oContext, New TableSurrogate())
+        Return New Runtime.Serialization.Formatters.Binary.BinaryFormatter(oSelector, oContext) With {.Binder = New TableBinder()}
+    End Function
+
+    Private Class TableBinder
+        Inherits Runtime.Serialization.SerializationBinder
+        ' The types of mscorlib that a table's data holds besides the primitive ones.
+        Private Shared ReadOnly m_aCoreTypes As String() = {"System.Version", "System.UnitySerializationHolder", "System.Collections.ArrayList", "System.Collections.BitArray", "System.Collections.Hashtable", "System.Guid", "System.DateTimeOffset"}
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim sAssembly As String = New Reflection.AssemblyName(assemblyName).Name, oType As Type = Nothing
+            If sAssembly = "mscorlib" AndAlso Array.IndexOf(m_aCoreTypes, typeName) >= 0 Then oType = GetType(Object).Assembly.GetType(typeName)
+            If sAssembly = "System.Data" Then oType = GetType(DataTable).Assembly.GetType(typeName)
+            If oType Is Nothing OrElse Not (sAssembly = "mscorlib" OrElse oType.Namespace = "System.Data" OrElse oType.Namespace = "System.Data.SqlTypes") Then
+                Throw New Runtime.Serialization.SerializationException("A received table may not hold " & typeName)
+            End If
+            Return oType
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Refuses the Xml remoting format, whose schema may name any type. A DataSet reads its tables
+    ''' with a formatter of its own, so they are read here first with the safe one.
+    ''' </summary>
+    Private Class TableSurrogate
+        Implements Runtime.Serialization.ISerializationSurrogate
+
+        Public Sub GetObjectData(ByVal obj As Object, ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext) Implements Runtime.Serialization.ISerializationSurrogate.GetObjectData
+            Throw New NotSupportedException()
+        End Sub
+
+        Public Function SetObjectData(ByVal obj As Object, ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext, ByVal selector As Runtime.Serialization.ISurrogateSelector) As Object Implements Runtime.Serialization.ISerializationSurrogate.SetObjectData
+            If info.GetValue(obj.GetType().Name & ".RemotingFormat", GetType(SerializationFormat)) <> SerializationFormat.Binary Then
+                Throw New Runtime.Serialization.SerializationException("Only the binary remoting format is read")
+            End If
+            If TypeOf obj Is DataSet Then
+                For i As Integer = 0 To info.GetInt32("DataSet.Tables.Count") - 1
+                    NewSafeFormatter(False).Deserialize(New MemoryStream(CType(info.GetValue("DataSet.Tables_" & i, GetType(Byte())), Byte())))
+                Next
+            End If
+            obj.GetType().GetConstructor(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {GetType(Runtime.Serialization.SerializationInfo), GetType(Runtime.Serialization.StreamingContext)}, Nothing).Invoke(obj, {info, context})
+            Return obj
+        End Function
+    End Class
 #End Region
 End Class

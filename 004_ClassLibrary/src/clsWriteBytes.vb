@@ -17,16 +17,17 @@ Public Class clsWriteBytes
     Sub New(ByVal sRawFile As String, Optional ByVal bUseSep As Boolean = True)
         Try
             m_bUseSep = bUseSep
-            '' FOLDER CHECK
-            Dim sFolder As String = GetFolder(sRawFile)
-            If Not Directory.Exists(sFolder) Then Directory.CreateDirectory(sFolder)
-
             m_sRawFile = sRawFile
             m_alBytes = New ArrayList()
             m_timer = New Timers.Timer()
             AddHandler m_timer.Elapsed, AddressOf TriggerWrite2File
             m_timer.Enabled = True
             m_timer.Interval = 3000
+
+            '' FOLDER CHECK, after the list and timer are made, so that a folder that can't be made
+            '' leaves a writer whose Add still works and whose writes log their failure
+            Dim sFolder As String = GetFolder(sRawFile)
+            If Not Directory.Exists(sFolder) Then Directory.CreateDirectory(sFolder)
         Catch ex As Exception
             ErrorLog(ex)
         End Try
@@ -38,16 +39,20 @@ Public Class clsWriteBytes
         Try
             While m_bLockUpd ' wait while a write is being prepared
             End While
-            '' ADD LOG 
-            m_alBytes.Add(Bytes)
-            If m_alBytes.Count >= 250 Then
-                m_timer.Enabled = False
-                m_bLockUpd = True
-                Dim al As New ArrayList(m_alBytes)
-                m_alBytes.Clear() : m_bLockUpd = False
-                Write2File(al)
-                m_timer.Enabled = True
-            End If
+            ' The list is shared with the timer's thread and other callers: one at a time adds,
+            ' takes out and writes, so no record is lost between the copy and the Clear.
+            SyncLock m_alBytes
+                '' ADD LOG 
+                m_alBytes.Add(Bytes)
+                If m_alBytes.Count >= 250 Then
+                    m_timer.Enabled = False
+                    m_bLockUpd = True
+                    Dim al As New ArrayList(m_alBytes)
+                    m_alBytes.Clear() : m_bLockUpd = False
+                    Write2File(al)
+                    m_timer.Enabled = True
+                End If
+            End SyncLock
         Catch ex As Exception
             ErrorLog(ex)
             m_bLockUpd = False
@@ -59,11 +64,13 @@ Public Class clsWriteBytes
 #Region "Triggers File Write at an interval of '3' Seconds"
     Sub TriggerWrite2File(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         Try
-            If Not m_bLockUpd AndAlso m_alBytes.Count > 0 Then
-                m_timer.Enabled = False : m_bLockUpd = True
-                Dim al As New ArrayList(m_alBytes) : m_alBytes.Clear()
-                m_bLockUpd = False : Write2File(al) : m_timer.Enabled = True
-            End If
+            SyncLock m_alBytes
+                If Not m_bLockUpd AndAlso m_alBytes.Count > 0 Then
+                    m_timer.Enabled = False : m_bLockUpd = True
+                    Dim al As New ArrayList(m_alBytes) : m_alBytes.Clear()
+                    m_bLockUpd = False : Write2File(al) : m_timer.Enabled = True
+                End If
+            End SyncLock
         Catch ex As Exception
             ErrorLog(ex) : m_bLockUpd = False : m_timer.Enabled = True
         End Try

@@ -15,6 +15,8 @@ Public Class clsWriteLog
     Private m_timer As Timers.Timer
     Private m_sSoftLogMsg As String = String.Empty
     Private m_sFileHdr As String = String.Empty
+    ' Taken by Add and by the write-out, which the timer runs on another thread
+    Private m_oLock As New Object()
 #End Region
 
 #Region "Properties"
@@ -37,16 +39,17 @@ Public Class clsWriteLog
 #Region "New Function"
     Sub New(ByVal sLogFile As String)
         Try
-            '' FOLDER CHECK
-            Dim sFolder As String = GetFolder(sLogFile)
-            If Not Directory.Exists(sFolder) Then Directory.CreateDirectory(sFolder)
-
             m_sLogFile = sLogFile
             m_sbLogMsgs = New StringBuilder()
             m_timer = New Timers.Timer()
             AddHandler m_timer.Elapsed, AddressOf TriggerWrite2File
             m_timer.Enabled = True
             m_timer.Interval = 3000
+
+            '' FOLDER CHECK, after the buffer and timer are made, so that a folder that can't be
+            '' made leaves a log whose Add still works and whose writes log their failure
+            Dim sFolder As String = GetFolder(sLogFile)
+            If Not Directory.Exists(sFolder) Then Directory.CreateDirectory(sFolder)
         Catch ex As Exception
             ErrorLog(ex)
         End Try
@@ -58,12 +61,14 @@ Public Class clsWriteLog
         Try
             While m_bLockUpd ' wait while a write is being prepared
             End While
-            ''# ADD SOFT LOG IF PENDING #...
-            If m_sSoftLogMsg.Contains(vbCrLf) Then sLogMsg = m_sSoftLogMsg & sLogMsg
-            m_sSoftLogMsg = String.Empty
-            '' ADD LOG 
-            m_sbLogMsgs.Append(sLogMsg & vbCrLf) : m_iMsgs += 1
-            If m_iMsgs >= 250 Then m_iMsgs = 0 : TriggerWrite2File(Me, Nothing)
+            SyncLock m_oLock
+                ''# ADD SOFT LOG IF PENDING #...
+                If m_sSoftLogMsg.Contains(vbCrLf) Then sLogMsg = m_sSoftLogMsg & sLogMsg
+                m_sSoftLogMsg = String.Empty
+                '' ADD LOG 
+                m_sbLogMsgs.Append(sLogMsg & vbCrLf) : m_iMsgs += 1
+                If m_iMsgs >= 250 Then m_iMsgs = 0 : TriggerWrite2File(Me, Nothing)
+            End SyncLock
         Catch ex As Exception
             ErrorLog(ex)
         End Try
@@ -79,16 +84,20 @@ Public Class clsWriteLog
 #Region "Triggers File Write at an interval of '3' Seconds"
     Public Sub TriggerWrite2File(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         Try
-            If Not m_bLockUpd Then
-                m_timer.Enabled = False
-                If m_sbLogMsgs.Length > 0 Then
-                    m_iMsgs = 0 : m_bLockUpd = True
-                    Dim sLogMsgs As String = m_sbLogMsgs.ToString()
-                    m_sbLogMsgs = New StringBuilder()
-                    m_bLockUpd = False : Write2File(sLogMsgs)
+            ' Under the lock, so that no message is appended between ToString and the new buffer,
+            ' and two write-outs don't open the file at once.
+            SyncLock m_oLock
+                If Not m_bLockUpd Then
+                    m_timer.Enabled = False
+                    If m_sbLogMsgs.Length > 0 Then
+                        m_iMsgs = 0 : m_bLockUpd = True
+                        Dim sLogMsgs As String = m_sbLogMsgs.ToString()
+                        m_sbLogMsgs = New StringBuilder()
+                        m_bLockUpd = False : Write2File(sLogMsgs)
+                    End If
+                    m_timer.Enabled = True
                 End If
-                m_timer.Enabled = True
-            End If
+            End SyncLock
         Catch ex As Exception
             ErrorLog(ex) : m_bLockUpd = False : m_timer.Enabled = True
         End Try

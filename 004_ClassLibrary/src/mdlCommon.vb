@@ -51,7 +51,7 @@ Public Module mdlCommon
                 strs = Split(strTrace, " ")
             End If
             If strTrace.IndexOf(":line") >= 0 Then
-                sLineNo = ", Line No: " & strTrace.Substring(strTrace.IndexOf(":line")).Replace(":line", "")
+                sLineNo = ", Line No: " & strTrace.Substring(strTrace.IndexOf(":line")).Replace(":line", "").Split(ControlChars.Cr, ControlChars.Lf)(0)
             Else
             End If
 
@@ -95,7 +95,7 @@ Public Module mdlCommon
                 strs = Split(strTrace, " ")
             End If
             If strTrace.IndexOf(":line") >= 0 Then
-                strLineNo = ", Line No: " & strTrace.Substring(strTrace.IndexOf(":line")).Replace(":line", "")
+                strLineNo = ", Line No: " & strTrace.Substring(strTrace.IndexOf(":line")).Replace(":line", "").Split(ControlChars.Cr, ControlChars.Lf)(0)
             End If
             Dim sErrorTime As String = Format(Now, "dd/MMM/yyyy hh:mm:ss:ffff tt")
             Dim sError As String = "Application: " & sAppName & ", Module Name: " & sModuleName & ", Function Name: " & sFnName & sErrMsg & strLineNo & AuxMsg & ", Date: " & sErrorTime
@@ -128,6 +128,8 @@ Public Module mdlCommon
             objEventLog.WriteEntry(sErrMsg, eventType)
         Catch ex As Exception
             WriteToEventLog = False
+        Finally
+            objEventLog.Dispose()
         End Try
 
     End Function
@@ -535,6 +537,7 @@ Label:
             Else
                 Dim clBackParent As SolidBrush = New SolidBrush(tab.Parent.BackColor)
                 e.Graphics.FillRectangle(clBackParent, recOutSideTabArea)
+                clBackParent.Dispose()
             End If
             Dim pagTabPage As TabPage = tab.TabPages(e.Index)
             Dim clTabbgr As SolidBrush = New SolidBrush(pagTabPage.BackColor)
@@ -572,7 +575,9 @@ Label:
             Dim StrFfo As StringFormat = New StringFormat()
             StrFfo.Alignment = StringAlignment.Center
             If (e.Index = tab.SelectedIndex) Then
-                e.Graphics.DrawString(stTabKeyText.Trim, New Font(e.Font, System.Drawing.FontStyle.Bold), clTabKeyTex, recTabText, StrFfo)
+                Dim fntBold As Font = New Font(e.Font, System.Drawing.FontStyle.Bold)
+                e.Graphics.DrawString(stTabKeyText.Trim, fntBold, clTabKeyTex, recTabText, StrFfo)
+                fntBold.Dispose()
                 ' The selected tab also repaints the whole page area from 2 px above the page's
                 ' top, then frames it with a dotted border in the text colour.
                 Dim cPageBack As Rectangle = New Rectangle(0, pagTabPage.Bounds.Y - 2, tab.Width, tab.Height - pagTabPage.Bounds.Y + 2)
@@ -581,6 +586,7 @@ Label:
                 pensila.DashStyle = Drawing2D.DashStyle.Dot
                 Dim recDrawBorde As Rectangle = New Rectangle(cPageBack.X, cPageBack.Y, cPageBack.Width - 1, cPageBack.Height - 1)
                 e.Graphics.DrawRectangle(pensila, recDrawBorde)
+                pensila.Dispose()
             Else
                 e.Graphics.DrawString(stTabKeyText, e.Font, clTabKeyTex, recTabText, StrFfo)
             End If
