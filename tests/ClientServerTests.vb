@@ -99,6 +99,32 @@ Public Class ClientServerTests
         objSend.Queue.SendBackLog()
         Assert.Equal(2, objSend.Sent.Count)
         Assert.Equal(Pkt(4000, 3).dataBuffer, objSend.Sent(1))
+
+        ' Batches that several threads overflow into the backlog while another sends it: every
+        ' packet goes out once.
+        objSend = New Sender
+        objSend.Queue.SendAfterPkts = 2
+        Dim aData As Byte() = Pkt(5000, 1).dataBuffer
+        Dim thrAdders As New List(Of Threading.Thread)
+        For t As Integer = 1 To 3
+            thrAdders.Add(New Threading.Thread(Sub()
+                                                   For i As Integer = 1 To 1000
+                                                       objSend.Queue.Add(New clsSocketPacket With {.dataBuffer = aData})
+                                                   Next
+                                               End Sub))
+        Next
+        thrAdders.ForEach(Sub(thr) thr.Start())
+        Do While thrAdders.Any(Function(thr) thr.IsAlive)
+            objSend.Queue.SendBackLog()
+        Loop
+        Assert.True(WaitFor(Function()
+                                For i As Integer = 1 To 500
+                                    objSend.Queue.SendBackLog()
+                                Next
+                                SyncLock objSend.Sent
+                                    Return objSend.Sent.Sum(Function(aSent) aSent.Length) = 3000 * 5000
+                                End SyncLock
+                            End Function))
     End Sub
 
     <Fact>

@@ -171,7 +171,10 @@ Public Class clsSendQueue
                             m_NoofPktsSent = m_NoofPktsSent + 1
                             FinalBytes = AddUp(FinalBytes, theSocPkt.dataBuffer)
                         Else
+                            ' Under the backlog's lock, as SendBackLog copies and clears it.
+                            Threading.Monitor.Enter(m_alToSend)
                             m_alToSend.AddRange(al.GetRange(ctr, al.Count - ctr))
+                            Threading.Monitor.Exit(m_alToSend)
                             Exit For
                         End If
 
