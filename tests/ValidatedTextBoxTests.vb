@@ -75,6 +75,12 @@ Public Class ValidatedTextBoxTests
         Assert.Equal("AB12", Typed(eType.PAN, "ab-12"))
         Assert.Equal("a1-", Typed(eType.Mixed, "a1-"))
         Assert.Equal("", Typed(eType.Dates, "12"))
+        ' Six digits are the most a PinCode takes, wherever the caret is.
+        Dim xtbPin As Box = NewBox(eType.PinCode)
+        xtbPin.Type("123456")
+        xtbPin.SelectionStart = 0
+        xtbPin.Type("9")
+        Assert.Equal("123456", xtbPin.Text)
     End Sub
 
     <Fact>
@@ -124,6 +130,11 @@ Public Class ValidatedTextBoxTests
         xtb.Paste("a1b2c3")
         Assert.Equal("1239", xtb.Text)
         Assert.Equal(3, xtb.SelectionStart)
+        ' Each pasted character is checked as if typed after the ones before it.
+        xtb = NewBox(eType.Numeric)
+        xtb.AllowNegative = True
+        xtb.Paste("-1-2.3.45")
+        Assert.Equal("-12.34", xtb.Text)
     End Sub
 
     <Fact>
@@ -150,6 +161,17 @@ Public Class ValidatedTextBoxTests
         Assert.True(xtb.Check())
         Assert.Equal("03/03/2007", xtb.Text)
         Assert.Equal(#3/3/2007#, xtb.GetDateValue())
+
+        ' A shorter mask, with a two-digit year.
+        xtb = NewBox(eType.Dates)
+        xtb.Required = False
+        xtb.DateMask = "dd/mm/yy"
+        xtb.Arrive()
+        xtb.SelectionStart = 0
+        xtb.Press(Keys.D0, Keys.D5, Keys.D0, Keys.D6, Keys.D2, Keys.D4)
+        Assert.Equal("05/06/24", xtb.Text)
+        Assert.True(xtb.Check())
+        Assert.Equal("05/06/2024", xtb.Text)
     End Sub
 
     <Fact>
@@ -197,8 +219,12 @@ Public Class ValidatedTextBoxTests
                                   End Sub
         tmrClose.Start()
         Assert.False(xtb.Check())
+        ' A blank month, with no default to fill it.
+        xtb.AllowDefaultDate = False
+        xtb.Text = "05/  /2007"
+        Assert.False(xtb.Check())
         tmrClose.Stop()
-        Assert.Equal({"MessageBoxForm"}, sBoxes)
+        Assert.Equal({"MessageBoxForm", "MessageBoxForm"}, sBoxes)
     End Sub
 
     <Fact>
@@ -220,6 +246,7 @@ Public Class ValidatedTextBoxTests
     <Fact>
     Public Sub PatternsShowTheirErrors()
         Dim aCases(,) As Object = {{eType.IPAddr, "1.2.3", "10.0.0.255", "Field: Improper IP Address"},
+                                   {eType.IPAddr, "300.1.2.3", "1.2.3.4", "Field: Improper IP Address"},
                                    {eType.eMail, "a@b", "a.b@c.com", "Field: Improper EMail ID"},
                                    {eType.PAN, "ABCDE12345", "ABCDE1234F", "Field: Invalid PAN"},
                                    {eType.ServTax, "ABCDE1234F001", "ABCDE1234FST001", "Field: Invalid Service Tax No"},

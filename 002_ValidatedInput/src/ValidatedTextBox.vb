@@ -57,7 +57,7 @@ Public Class ValidatedTextBox
     Dim PasswordPattern As Regex = New Regex("(?!^[0-9]*$)(?!^[a-zA-Z]*$)^(\S{6,10})$")
     Dim LoginIDPattern As Regex = New Regex("(?!^[0-9]*$)(?!^[a-zA-Z]*$)^([0-9a-zA-Z]{4,12})$")
     Dim EMailIDPattern As Regex = New Regex("^([a-zA-Z0-9_\-\.])+@(([0-2]?[0-5]?[0-5]\.[0-2]?[0-5]?[0-5]\.[0-2]?[0-5]?[0-5]\.[0-2]?[0-5]?[0-5])|((([a-zA-Z0-9\-])+\.)+([a-zA-Z\-])+))$")
-    Dim IPAddressPattern As Regex = New Regex("((2[0-4]\d|25[0-5]|[01]?\d\d?)\.){3}(2[0-4]\d|25[0-5]|[01]?\d\d?)")
+    Dim IPAddressPattern As Regex = New Regex("^((2[0-4]\d|25[0-5]|[01]?\d\d?)\.){3}(2[0-4]\d|25[0-5]|[01]?\d\d?)$")
     Dim PANPattern As Regex = New Regex("[A-Z]{5}\d{4}[A-Z]{1}")
     Dim STaxPattern As Regex = New Regex("[A-Z]{5}\d{4}[A-Z]{3}\d{3}")
     Dim CINPattern As Regex = New Regex("[A-Z]{1}\d{5}[A-Z]{2}\d{4}[A-Z]{3}\d{6}")
@@ -619,11 +619,17 @@ Public Class ValidatedTextBox
             If Clipboard.GetDataObject().GetDataPresent(DataFormats.Text) Then
                 Dim sTxt As String = CType(Clipboard.GetDataObject().GetData(DataFormats.Text), String)
                 Dim sData As String = String.Empty
+                ' Each character is put in at the caret once it passes, so the next one is checked
+                ' against the text as typing would leave it: a second point or sign is refused.
+                ' The text and selection from before are then restored for the steps below.
+                Dim sBefore As String = MyBase.Text, nSelStart As Integer = Me.SelectionStart, nSelLength As Integer = Me.SelectionLength
                 For Ctr As Integer = 0 To sTxt.Length - 1
                     If isValid(sTxt.Substring(Ctr, 1)) Then
                         sData += sTxt.Substring(Ctr, 1)
+                        Me.SelectedText = sTxt.Substring(Ctr, 1)
                     End If
                 Next
+                If sData <> String.Empty Then MyBase.Text = sBefore : Me.SelectionStart = nSelStart : Me.SelectionLength = nSelLength
                 Dim nCurPos As Integer = Me.SelectionStart
                 Dim sVal As String = Me.Text
                 ' The pasted text replaces the selection at the caret.
@@ -839,12 +845,13 @@ Public Class ValidatedTextBox
         ' the final Else blank check.
         If DataType = eDataType.Dates Then
             ' Reads fixed positions: day 0–1, month 3–4, year 6–9. The text must follow the
-            ' dd/mm/yyyy layout whatever DateMask says. A blank or non-numeric part reads as 0.
-            Dim iDD As Integer = Conv2Int(Text.Substring(0, 2).Trim)
+            ' dd/mm/yyyy layout whatever DateMask says. A blank, missing or non-numeric part reads
+            ' as 0, so a shorter text such as a two-digit year's does not throw.
+            Dim iDD As Integer = Conv2Int(Mid(Text, 1, 2).Trim)
             If iDD = 0 AndAlso mAllowDefaultDate Then iDD = Now.Day
-            Dim iMon As Integer = Conv2Int(Text.Substring(3, 2).Trim)
+            Dim iMon As Integer = Conv2Int(Mid(Text, 4, 2).Trim)
             If iMon = 0 AndAlso mAllowDefaultDate Then iMon = Now.Month
-            Dim iYY As Integer = Conv2Int(Text.Substring(6, 4).Trim)
+            Dim iYY As Integer = Conv2Int(Mid(Text, 7, 4).Trim)
             If iYY = 0 AndAlso mAllowDefaultDate Then iYY = Now.Year
             ' DateSerial rolls overflowing days into the next month. 31/02/2007 becomes
             ' DateSerial(2007, 2, 31), which is 03/03/2007. The "/" in the format string is the
@@ -854,9 +861,10 @@ Public Class ValidatedTextBox
                 'so no message box is needed
                 Text = (DateSerial(iYY, iMon, iDD)).ToString("dd/MM/yyyy")
             Else
-                ' An untouched blank mask is not checked. Month must be 1 to 12 for GetShortMonth.
+                ' An untouched blank mask is not checked. A month outside 1 to 12, which
+                ' GetShortMonth can't name, is left out, so the date is refused.
                 If Text <> Replace(Replace(Replace(Replace(mDateMask, "d", " "), "m", " "), "y", " "), "M", " ") Then
-                    Dim sDate As Object = iDD.ToString("00") & "/" & GetShortMonth(iMon) & "/" & iYY.ToString("#")
+                    Dim sDate As Object = iDD.ToString("00") & "/" & If(iMon >= 1 AndAlso iMon <= 12, GetShortMonth(iMon), "") & "/" & iYY.ToString("#")
                     If Not IsDate(sDate) Then
                         MsgBox("Invalid Date")
                         e.Cancel = True
@@ -1033,8 +1041,9 @@ Public Class ValidatedTextBox
             ElseIf mDataType = eDataType.Telephone Then
                 isValid = isDigit(sChar) Or InStr(" ,-/()", sChar) > 0
             ElseIf mDataType = eDataType.PinCode Then
-                ' Caret positions 0–5, so a seventh digit typed at the end is refused.
-                isValid = isDigit(sChar) And Me.SelectionStart <= 5
+                ' Room for a digit while fewer than six remain once the selection is replaced, so a
+                ' seventh digit is refused wherever the caret is.
+                isValid = isDigit(sChar) And Text.Length - Me.SelectionLength < 6
             ElseIf mDataType = eDataType.eMail Then
                 isValid = isEmailKey(sChar)
             ElseIf mDataType = eDataType.IPAddr Then
@@ -1098,7 +1107,8 @@ Public Class ValidatedTextBox
                 ' "12345" with 2 places and the caret at 3 allows "123.45".
                 Return mDecPlaces > 0 And nDecPos = 0 And Text.Length - Me.SelectionStart <= mDecPlaces
             Else
-                Return (InStr(Mid(Text, Me.SelectionStart + 1, Me.SelectionLength), ".") > 0) Or Text.Length - Me.SelectionStart - 1 >= mDecPlaces
+                ' The same with the selection replaced: a point elsewhere must be inside it.
+                Return mDecPlaces > 0 And (nDecPos = 0 Or InStr(Mid(Text, Me.SelectionStart + 1, Me.SelectionLength), ".") > 0) And Text.Length - Me.SelectionStart - Me.SelectionLength <= mDecPlaces
             End If
         ElseIf nDecPos > 0 Then
             ' With a point present, a digit is refused at the end once DecimalPlaces decimals
@@ -1248,7 +1258,7 @@ Public Class ValidatedTextBox
         'Make 1st letter of all words of the field cap
         If Me.SelectionStart = 0 Then
             sChar = sChar.ToString.ToUpper
-        ElseIf InStr(",. ", Mid(Text, Me.SelectionStart)) <> 0 Then
+        ElseIf InStr(",. ", Mid(Text, Me.SelectionStart, 1)) <> 0 Then
             sChar = sChar.ToString.ToUpper
         End If
         Return sChar
@@ -1258,12 +1268,12 @@ Public Class ValidatedTextBox
         'Sentence case field where every sentence begins with a capital
         If Me.SelectionStart = 0 Then
             sChar = sChar.ToString.ToUpper
-        ElseIf InStr(".", Mid(Text, Me.SelectionStart)) <> 0 Then
+        ElseIf InStr(".", Mid(Text, Me.SelectionStart, 1)) <> 0 Then
             sChar = sChar.ToString.ToUpper
         ElseIf Me.SelectionStart > 1 Then
-            ' Takes the last two characters when the caret is at the end. Only ". " matches, that
-            ' is a full stop followed by a space.
-            If InStr(". ", Mid(Text, Me.SelectionStart - 1)) <> 0 Then
+            ' Takes the two characters before the caret. Only ". " matches, that is a full stop
+            ' followed by a space.
+            If InStr(". ", Mid(Text, Me.SelectionStart - 1, 2)) <> 0 Then
                 sChar = sChar.ToString.ToUpper
             End If
         End If
