@@ -198,9 +198,9 @@ Public Class clsSendRecvDT
     ''' </summary>
     Private Shared Function NewSafeFormatter(ByVal bSingleTable As Boolean) As Runtime.Serialization.Formatters.Binary.BinaryFormatter
         Dim oContext As New Runtime.Serialization.StreamingContext(Runtime.Serialization.StreamingContextStates.All, bSingleTable)
-        Dim oSelector As New Runtime.Serialization.SurrogateSelector()
-        oSelector.AddSurrogate(GetType(DataTable), oContext, New TableSurrogate())
-        oSelector.AddSurrogate(GetType(DataSet), oContext, New TableSurrogate())
+        Dim oSelector As New Runtime.Serialization.SurrogateSelector(), oSurrogate As New TableSurrogate()
+        oSelector.AddSurrogate(GetType(DataTable), oContext, oSurrogate)
+        oSelector.AddSurrogate(GetType(DataSet), oContext, oSurrogate)
         Return New Runtime.Serialization.Formatters.Binary.BinaryFormatter(oSelector, oContext) With {.Binder = New TableBinder()}
     End Function
 
@@ -210,13 +210,11 @@ Public Class clsSendRecvDT
         Private Shared ReadOnly m_aCoreTypes As String() = {"System.Version", "System.UnitySerializationHolder", "System.Collections.ArrayList", "System.Collections.BitArray", "System.Collections.Hashtable", "System.Guid", "System.DateTimeOffset"}
 
         Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
-            Dim sAssembly As String = New Reflection.AssemblyName(assemblyName).Name, oType As Type = Nothing
-            If sAssembly = "mscorlib" AndAlso Array.IndexOf(m_aCoreTypes, typeName) >= 0 Then oType = GetType(Object).Assembly.GetType(typeName)
-            If sAssembly = "System.Data" Then oType = GetType(DataTable).Assembly.GetType(typeName)
-            If oType Is Nothing OrElse Not (sAssembly = "mscorlib" OrElse oType.Namespace = "System.Data" OrElse oType.Namespace = "System.Data.SqlTypes") Then
-                Throw New Runtime.Serialization.SerializationException("A received table may not hold " & typeName)
-            End If
-            Return oType
+            Dim sAssembly As String = New Reflection.AssemblyName(assemblyName).Name
+            If sAssembly = "mscorlib" AndAlso Array.IndexOf(m_aCoreTypes, typeName) >= 0 Then Return GetType(Object).Assembly.GetType(typeName)
+            Dim oType As Type = If(sAssembly = "System.Data", GetType(DataTable).Assembly.GetType(typeName), Nothing)
+            If oType IsNot Nothing AndAlso (oType.Namespace = "System.Data" OrElse oType.Namespace = "System.Data.SqlTypes") Then Return oType
+            Throw New Runtime.Serialization.SerializationException("A received table may not hold " & typeName)
         End Function
     End Class
 
