@@ -32,35 +32,28 @@ Public Module mdlCommon
         Dim sFnName As String = stckMethod.Name
         sError = ""
         Try
-            Dim bFileExists As Boolean
-            Dim iIndex As Integer
+            Dim bFileMissing As Boolean
             Dim sLineNo As String
             Dim strTrace As String
             Dim Fileattributes As FileAttribute
-            Dim strs() As String
 
             sLineNo = ""
             strTrace = ""
-            iIndex = 0
             Dim sLine As String = ""
             If Not IsNothing(pEx) Then
                 strTrace = pEx.StackTrace
                 sLine = ", Error: " & pEx.Message
             End If
-            If strTrace.Trim <> "" Then
-                strs = Split(strTrace, " ")
-            End If
             If strTrace.IndexOf(":line") >= 0 Then
                 sLineNo = ", Line No: " & strTrace.Substring(strTrace.IndexOf(":line")).Replace(":line", "").Split(ControlChars.Cr, ControlChars.Lf)(0)
-            Else
             End If
 
             sErrorTime = Format(Now, "dd/MMM/yyyy hh:mm:ss:ffff tt")
 
             sError = sError & "Application: " & sAppName & ", Module Name: " & sModuleName & ", Function Name: " & sFnName & sLine & sLineNo & ", Date: " & sErrorTime
             If Not Directory.Exists(m_sLogFolder) Then Directory.CreateDirectory(m_sLogFolder)
-            bFileExists = Not File.Exists(m_sErrLogFileName)
-            If Not bFileExists Then Fileattributes = File.GetAttributes(m_sErrLogFileName)
+            bFileMissing = Not File.Exists(m_sErrLogFileName)
+            If Not bFileMissing Then Fileattributes = File.GetAttributes(m_sErrLogFileName)
             objWriteLog.Add(sError)
         Catch ex As Exception
             ' A nested call made from this catch sees ErrorLog as its own caller, so a second
@@ -84,15 +77,10 @@ Public Module mdlCommon
             If AuxMsg <> "" Then AuxMsg = "[" & AuxMsg & "]"
             Dim strLineNo As String = ""
             Dim strTrace As String = ""
-            Dim iIdx As Integer = 0
             Dim sErrMsg As String = ""
             If Not IsNothing(pEx) Then
                 strTrace = pEx.StackTrace
                 sErrMsg = ", Error: " & pEx.Message
-            End If
-            If strTrace.Trim <> "" Then
-                Dim strs() As String
-                strs = Split(strTrace, " ")
             End If
             If strTrace.IndexOf(":line") >= 0 Then
                 strLineNo = ", Line No: " & strTrace.Substring(strTrace.IndexOf(":line")).Replace(":line", "").Split(ControlChars.Cr, ControlChars.Lf)(0)
@@ -100,9 +88,9 @@ Public Module mdlCommon
             Dim sErrorTime As String = Format(Now, "dd/MMM/yyyy hh:mm:ss:ffff tt")
             Dim sError As String = "Application: " & sAppName & ", Module Name: " & sModuleName & ", Function Name: " & sFnName & sErrMsg & strLineNo & AuxMsg & ", Date: " & sErrorTime
             If Not Directory.Exists(m_sLogFolder) Then Directory.CreateDirectory(m_sLogFolder)
-            Dim bFileExists As Boolean = Not File.Exists(m_sErrLogFileName)
+            Dim bFileMissing As Boolean = Not File.Exists(m_sErrLogFileName)
             Dim Fileattributes As FileAttribute
-            If Not bFileExists Then Fileattributes = File.GetAttributes(m_sErrLogFileName)
+            If Not bFileMissing Then Fileattributes = File.GetAttributes(m_sErrLogFileName)
             objWriteLog.Add(sError)
             ' The event entry is written only after the file entry; if an earlier step throws, no
             ' event entry is made.
@@ -145,9 +133,8 @@ Public Module mdlCommon
         Dim sFnName As String = stckMethod.Name
         Dim sError As String = ""
         Try
-            Dim bFileExists As Boolean
+            Dim bFileMissing As Boolean
             Dim sLineNo As String = ""
-            Dim iIndex As Integer = 0
 
             Dim sErrorTime As String = Format(Now, "dd/MMM/yyyy hh:mm:ss:ffff tt")
 
@@ -155,9 +142,9 @@ Public Module mdlCommon
             ' their own leading text, e.g. ", Error: timeout".
             sError = sError & "Application: " & sAppName & ", Module Name: " & sModuleName & ", Function Name: " & sFnName & sMsg & sLineNo & ", Date: " & sErrorTime
             If Not Directory.Exists(m_sLogFolder) Then Directory.CreateDirectory(m_sLogFolder)
-            bFileExists = Not File.Exists(m_sErrLogFileName)
+            bFileMissing = Not File.Exists(m_sErrLogFileName)
             Dim Fileattributes As FileAttribute
-            If Not bFileExists Then Fileattributes = File.GetAttributes(m_sErrLogFileName)
+            If Not bFileMissing Then Fileattributes = File.GetAttributes(m_sErrLogFileName)
             objWriteLog.Add(sError)
         Catch ex As Exception
             If sFnName = "ErrorLog" Then Exit Sub
@@ -230,12 +217,12 @@ Public Module mdlCommon
     End Function
     Public Function GetMD5Hash(ByVal strToHash As String) As String
         Try
-            Dim md5Obj As New Security.Cryptography.SHA1Managed()
+            Dim sha1Obj As New Security.Cryptography.SHA1Managed()
             ' ASCII turns every non-ASCII character into "?", so strings differing only there hash
             ' the same.
             Dim bytesToHash() As Byte = System.Text.Encoding.ASCII.GetBytes(strToHash)
 
-            bytesToHash = md5Obj.ComputeHash(bytesToHash)
+            bytesToHash = sha1Obj.ComputeHash(bytesToHash)
 
             Dim strResult As String = ""
             ' SHA1 gives 20 bytes, so the result is 40 lowercase hex characters.
@@ -294,11 +281,8 @@ Public Module mdlCommon
             Conv2Lng = Conv2Int64(value)
         Catch ex As Exception
             ErrorLog(ex)
-            GoTo Label
+            Conv2Lng = 0
         End Try
-        Exit Function
-Label:
-        Conv2Lng = 0
     End Function
 
     Public Function Conv2UInt(ByVal value As Object) As UInteger
@@ -343,11 +327,8 @@ Label:
             Conv2ULng = Conv2UInt64(value)
         Catch ex As Exception
             ErrorLog(ex)
-            GoTo Label
+            Conv2ULng = 0
         End Try
-        Exit Function
-Label:
-        Conv2ULng = 0
     End Function
 
     Public Function Conv2Sng(ByVal value As Object) As Single
@@ -389,11 +370,8 @@ Label:
             Conv2Date = CDate(value.ToString)
         Catch ex As Exception
             ErrorLog(ex)
-            GoTo Label
+            Conv2Date = DateSerial(1980, 1, 1)
         End Try
-        Exit Function
-Label:
-        Conv2Date = DateSerial(1980, 1, 1)
     End Function
     Public Function Conv2Bool(ByVal pValue As String) As Boolean
         If pValue Is Nothing Then Return False
@@ -540,8 +518,8 @@ Label:
                 clBackParent.Dispose()
             End If
             Dim pagTabPage As TabPage = tab.TabPages(e.Index)
-            Dim clTabbgr As SolidBrush = New SolidBrush(pagTabPage.BackColor)
-            Dim clTabKeyTex As SolidBrush = New SolidBrush(pagTabPage.ForeColor)
+            Dim clTabBack As SolidBrush = New SolidBrush(pagTabPage.BackColor)
+            Dim clTabText As SolidBrush = New SolidBrush(pagTabPage.ForeColor)
             Dim stTabKeyText As String = pagTabPage.Text
             Dim iImagePosition As Integer = 0
             Dim recItemTab As Rectangle = e.Bounds
@@ -551,7 +529,7 @@ Label:
             recTabBack.Y -= 2
             recTabBack.Width += 4
             recTabBack.Height += 4
-            e.Graphics.FillRectangle(clTabbgr, recTabBack)
+            e.Graphics.FillRectangle(clTabBack, recTabBack)
             If Not images Is Nothing Then
                 Dim ptImagePoint As Point
                 Dim imgToDraw As Image
@@ -563,7 +541,7 @@ Label:
                 Else
                     imgToDraw = images.Images(pagTabPage.ImageKey)
                 End If
-                If ((Not (imgToDraw) Is Nothing)) Then
+                If imgToDraw IsNot Nothing Then
                     ' The image is centred vertically and set in by the same amount from the left,
                     ' e.g. height 20 with a 16 px image puts it 4 px in.
                     ptImagePoint = New Point(recItemTab.X + 2 + (recItemTab.Height - szImageSize.Height) / 2, recItemTab.Y + 2 + (recItemTab.Height - szImageSize.Height) / 2)
@@ -572,27 +550,27 @@ Label:
                 End If
             End If
             Dim recTabText As Rectangle = New Rectangle(recItemTab.X + iImagePosition - 1, recItemTab.Y + 3, recItemTab.Width - iImagePosition + 2, recItemTab.Height - 3)
-            Dim StrFfo As StringFormat = New StringFormat()
-            StrFfo.Alignment = StringAlignment.Center
+            Dim sfTabText As StringFormat = New StringFormat()
+            sfTabText.Alignment = StringAlignment.Center
             If (e.Index = tab.SelectedIndex) Then
                 Dim fntBold As Font = New Font(e.Font, System.Drawing.FontStyle.Bold)
-                e.Graphics.DrawString(stTabKeyText.Trim, fntBold, clTabKeyTex, recTabText, StrFfo)
+                e.Graphics.DrawString(stTabKeyText.Trim, fntBold, clTabText, recTabText, sfTabText)
                 fntBold.Dispose()
                 ' The selected tab also repaints the whole page area from 2 px above the page's
                 ' top, then frames it with a dotted border in the text colour.
-                Dim cPageBack As Rectangle = New Rectangle(0, pagTabPage.Bounds.Y - 2, tab.Width, tab.Height - pagTabPage.Bounds.Y + 2)
-                e.Graphics.FillRectangle(clTabbgr, cPageBack)
-                Dim pensila As Pen = New Pen(clTabKeyTex)
-                pensila.DashStyle = Drawing2D.DashStyle.Dot
-                Dim recDrawBorde As Rectangle = New Rectangle(cPageBack.X, cPageBack.Y, cPageBack.Width - 1, cPageBack.Height - 1)
-                e.Graphics.DrawRectangle(pensila, recDrawBorde)
-                pensila.Dispose()
+                Dim recPageBack As Rectangle = New Rectangle(0, pagTabPage.Bounds.Y - 2, tab.Width, tab.Height - pagTabPage.Bounds.Y + 2)
+                e.Graphics.FillRectangle(clTabBack, recPageBack)
+                Dim penBorder As Pen = New Pen(clTabText)
+                penBorder.DashStyle = Drawing2D.DashStyle.Dot
+                Dim recBorder As Rectangle = New Rectangle(recPageBack.X, recPageBack.Y, recPageBack.Width - 1, recPageBack.Height - 1)
+                e.Graphics.DrawRectangle(penBorder, recBorder)
+                penBorder.Dispose()
             Else
-                e.Graphics.DrawString(stTabKeyText, e.Font, clTabKeyTex, recTabText, StrFfo)
+                e.Graphics.DrawString(stTabKeyText, e.Font, clTabText, recTabText, sfTabText)
             End If
-            StrFfo.Dispose()
-            clTabbgr.Dispose()
-            clTabKeyTex.Dispose()
+            sfTabText.Dispose()
+            clTabBack.Dispose()
+            clTabText.Dispose()
         Catch ex As Exception
             ErrorLog(ex)
         End Try
