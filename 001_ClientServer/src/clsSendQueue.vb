@@ -167,7 +167,7 @@ Public Class clsSendQueue
                         Dim iExpLen As Integer = FinalBytes.Length + theSocPkt.dataBuffer.Length
                         ' A batch holds at most 8192 bytes; e.g. 5000 + 4000 = 9000 bytes, so the
                         ' second packet and all after it go to the backlog for SendBackLog.
-                        If (iExpLen <= 8192) Then
+                        If (iExpLen <= clsSocketPacket.cBUFFERSIZE) Then
                             m_NoofPktsSent = m_NoofPktsSent + 1
                             FinalBytes = AddUp(FinalBytes, theSocPkt.dataBuffer)
                         Else

@@ -4,7 +4,7 @@ Public Class clsSocketPacket
 
     Public thisSocket As Socket
     ''' <summary>
-    ''' clsSendQueue uses the same 8192-byte value as its batch limit.
+    ''' clsSendQueue uses it as its batch limit.
     ''' </summary>
     Public Const cBUFFERSIZE As Integer = 8192
     Public dataBuffer() As Byte
