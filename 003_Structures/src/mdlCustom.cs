@@ -187,7 +187,7 @@ namespace Structures
                 buffer.Append(Product.ToString()).Append(",").AppendLine(Recs.ToString());
                 // Only the first Recs entries are printed. Recs above cNOOFRECS, or a Data array
                 // that was never allocated, makes this throw.
-                for (int x = 0, loopTo = Recs - 1; x <= loopTo; x++)
+                for (int x = 0; x < Recs; x++)
                     buffer.Append("      ").AppendLine(Data[x].ToString());
                 return buffer.ToString();
             }
@@ -298,12 +298,10 @@ namespace Structures
                 }
                 set
                 {
-                    if (value == true)
+                    if (value)
                         _DownloadComplete = 1;
                     else
-                    {
                         _DownloadComplete = 0;
-                    }
                 }
             }
 
