@@ -718,7 +718,7 @@ Public Class ValidatedTextBox
                     MyBase.Text = New String(aDate)
                     Me.SelectionStart = nPos
                 End If
-            ElseIf e.KeyCode = Keys.Right Or e.KeyCode = Keys.Left Or e.KeyCode = Keys.Home Or e.KeyCode = Keys.End Or e.KeyCode <= 27 Then
+            ElseIf e.KeyCode = Keys.Right Or e.KeyCode = Keys.Left Or e.KeyCode = Keys.Home Or e.KeyCode = Keys.End Or e.KeyCode <= Keys.Escape Then
                 'Navigation and control keys are ignored
             ElseIf e.KeyCode = Keys.OemMinus Or e.KeyCode = Keys.OemPeriod Or e.KeyCode = Keys.OemQuestion Or (e.Shift = True AndAlso e.KeyCode = Keys.D8) Or e.KeyCode = Keys.Divide Or e.KeyCode = Keys.Decimal Then
                 ' A separator key right-justifies the segment just typed, padding it with "0". "1
@@ -744,7 +744,7 @@ Public Class ValidatedTextBox
                 ' NumPad0–NumPad9 (96–105) map to 48–57 so Chr gives the digit. Shifted top-row
                 ' digits still arrive as digits, except Shift+8 handled above.
                 Dim aKey As Object = e.KeyCode
-                If (e.KeyCode >= 96) And (e.KeyCode <= 105) Then aKey = aKey - 48 'numpad keys pressed
+                If (e.KeyCode >= Keys.NumPad0) And (e.KeyCode <= Keys.NumPad9) Then aKey = aKey - 48 'numpad keys pressed
                 If isDigit(Chr(aKey)) Then
                     ' Digits past the end of the mask are dropped.
                     If Me.SelectionStart < Len(mDateMask) Then
@@ -1167,7 +1167,6 @@ Public Class ValidatedTextBox
         'Checks if the character is a valid one to be put at the current position
         'Called by DigitOKatthisPos
         Dim lMask() As Char = mDateMask.ToCharArray
-        Dim iMnth As Boolean
         Dim nCurPos As Short
         nCurPos = Me.SelectionStart
         'If we are in the month portion
@@ -1212,15 +1211,15 @@ Public Class ValidatedTextBox
     Private Sub MonthKey(ByVal sChar As Char)
         'User Input Filtering for the Month Field
         If isAlpha(sChar) Then
-            Dim MyString As String, sMon As String
+            Dim sMonthName As String, sMon As String
             If Me.SelectionLength > 0 Then
                 sMon = Text.Substring(0, Me.SelectionStart) + sChar
             Else
                 sMon = Text & sChar
             End If
-            MyString = FindFirstMonth(sMon)
-            If MyString <> "" Then
-                Text = MyString
+            sMonthName = FindFirstMonth(sMon)
+            If sMonthName <> "" Then
+                Text = sMonthName
                 Me.SelectionStart = sMon.Length
                 Me.SelectionLength = Text.Length - sMon.Length
             End If
@@ -1232,9 +1231,7 @@ Public Class ValidatedTextBox
     ''' prefix, upper-cased. Returns "" when none does, and MonthKey then leaves the text alone.
     ''' </summary>
     Private Function FindFirstMonth(ByVal sStr As String) As String
-        Dim strL As Integer
         Dim sTmpMon As String
-        strL = Len(sStr)
         FindFirstMonth = ""
         For iMon As Short = 1 To 12 'Check for month names that start with the typed text
             sTmpMon = cMonth(iMon).ToUpper
