@@ -877,7 +877,7 @@ Public Class ValidatedTextBox
         ' drops every "xtb" from the control name.
         If DataType = eDataType.IPAddr Then
             Try
-                If Text <> String.Empty AndAlso Not IPAddressPattern.IsMatch(Text.ToString) Then
+                If Text <> String.Empty AndAlso Not IPAddressPattern.IsMatch(Text) Then
                     erpShowError.SetError(Me, Me.Name.Replace("xtb", "") + ": Improper IP Address")
                     e.Cancel = True
                 Else
@@ -888,7 +888,7 @@ Public Class ValidatedTextBox
             End Try
         ElseIf DataType = eDataType.eMail Then
             Try
-                If Text <> String.Empty AndAlso Not EMailIDPattern.IsMatch(Text.ToString) Then
+                If Text <> String.Empty AndAlso Not EMailIDPattern.IsMatch(Text) Then
                     erpShowError.SetError(Me, Me.Name.Replace("xtb", "") + ": Improper EMail ID")
                     e.Cancel = True
                 Else
@@ -899,7 +899,7 @@ Public Class ValidatedTextBox
             End Try
         ElseIf DataType = eDataType.PAN Then
             Try
-                If Text <> String.Empty AndAlso Not PANPattern.IsMatch(Text.ToString) Then
+                If Text <> String.Empty AndAlso Not PANPattern.IsMatch(Text) Then
                     erpShowError.SetError(Me, Me.Name.Replace("xtb", "") + ": Invalid PAN")
                     e.Cancel = True
                 Else
@@ -910,7 +910,7 @@ Public Class ValidatedTextBox
             End Try
         ElseIf DataType = eDataType.ServTax Then
             Try
-                If Text <> String.Empty AndAlso Not STaxPattern.IsMatch(Text.ToString) Then
+                If Text <> String.Empty AndAlso Not STaxPattern.IsMatch(Text) Then
                     erpShowError.SetError(Me, Me.Name.Replace("xtb", "") + ": Invalid Service Tax No")
                     e.Cancel = True
                 Else
@@ -921,7 +921,7 @@ Public Class ValidatedTextBox
             End Try
         ElseIf DataType = eDataType.Cin Then
             Try
-                If Text <> String.Empty AndAlso Not CINPattern.IsMatch(Text.ToString) Then
+                If Text <> String.Empty AndAlso Not CINPattern.IsMatch(Text) Then
                     erpShowError.SetError(Me, Me.Name.Replace("xtb", "") + ": Invalid CIN")
                     e.Cancel = True
                 Else
